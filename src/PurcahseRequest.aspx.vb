@@ -603,6 +603,12 @@ Partial Public Class Inventory_PurcahseRequest
                         ddlDiscount.SelectedValue = 2
                     End If
                     totalPrice = objDocData.DocDetailList(i).MaterialNetPrice
+                    If actionBy <> FocusControl.Initail Then
+                        amount = CDec(txtAmount.Text)
+                        discountAmount = CDec(txtDiscount.Text)
+                        materialVatType = CInt(ddlVAT.SelectedValue)
+                        materialUnitID = CInt(ddlUnit.SelectedValue)
+                    End If
                     indexList = -1
                     hdfIndexList.Value = i
 
@@ -1101,6 +1107,7 @@ Partial Public Class Inventory_PurcahseRequest
     Sub DisableButton(ByVal docData As POSInventoryPOROModule.Document_Data)
         btnSave.Attributes("onclick") = "if (! confirm('" & msgSave & "')) return false;"
         btnDelete.Attributes("onclick") = "if (! confirm('" & msgDelete & "')) return false;"
+        btnCancelDocment.Attributes("onclick") = "if (! confirm('" & msgCancel & "')) return false;"
         Dim displayMsg As String = ""
         Select Case docData.DocumentStatus
             Case 0
@@ -1239,7 +1246,7 @@ Partial Public Class Inventory_PurcahseRequest
 
         If CInt(defaultUnit) > 0 Then
             ddlUnit.SelectedValue = defaultUnit
-            txtPricePerUnit.Text = defaultPrice.ToString(formatObject.CurrencyFormat, InvC)
+            If actionby = FocusControl.Code Then txtPricePerUnit.Text = defaultPrice.ToString(formatObject.CurrencyFormat, InvC)
         End If
 
         Select Case actionby
@@ -1291,9 +1298,9 @@ Partial Public Class Inventory_PurcahseRequest
                     If IsNumeric(txtDiscount.Text) Then
                         discountAmount = CDec(txtDiscount.Text)
                     End If
+                    ddlVAT.SelectedValue = data.Item(0).MaterialTaxType
                     totalPrice = objInv.CalculateMaterialTotalPrice(amount, pricePerUnit, discountAmount, isDiscountPercent, CInt(ddlVAT.SelectedValue))
                     lbTotal.Text = totalPrice.ToString(formatObject.CurrencyFormat, InvC)
-                    ddlVAT.SelectedValue = data.Item(0).MaterialTaxType
                 Else
                     btnSaveMaterial.Disabled = True
                     lbMaterialName.Text = "No Data"
@@ -1738,6 +1745,26 @@ Partial Public Class Inventory_PurcahseRequest
         Call InitailMaterialInControl(FocusControl.Code)
     End Sub
 
+    Protected Sub txtAmount_TextChanged(sender As Object, e As EventArgs) Handles txtAmount.TextChanged
+        Call SetMaterialInControl(FocusControl.Amount, txtCode.Text, False)
+    End Sub
+
+    Protected Sub txtPricePerUnit_TextChanged(sender As Object, e As EventArgs) Handles txtPricePerUnit.TextChanged
+        Call SetMaterialInControl(FocusControl.Price, txtCode.Text, False)
+    End Sub
+
+    Protected Sub txtDiscount_TextChanged(sender As Object, e As EventArgs) Handles txtDiscount.TextChanged
+        Call SetMaterialInControl(FocusControl.Discount, txtCode.Text, False)
+    End Sub
+
+    Protected Sub ddlDiscount_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddlDiscount.SelectedIndexChanged
+        Call SetMaterialInControl(FocusControl.isDiscount, txtCode.Text, False)
+    End Sub
+
+    Protected Sub ddlVAT_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ddlVAT.SelectedIndexChanged
+        Call SetMaterialInControl(FocusControl.VAT, txtCode.Text, False)
+    End Sub
+
     Protected Sub btnSaveMaterial_ServerClick(sender As Object, e As EventArgs) Handles btnSaveMaterial.ServerClick
         Try
             If checkConHQ = True Then
@@ -1946,6 +1973,29 @@ Partial Public Class Inventory_PurcahseRequest
     End Function
 #End Region
 
+    Protected Sub btnAppove_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnAppove.ServerClick
+        If checkConHQ = True Then
+            Dim js As JavaScriptSerializer = New JavaScriptSerializer()
+            Dim result As ResultsData = js.Deserialize(Of ResultsData)(ApproveDocumentByStaff(Request.Form("txtApproveUser"), Request.Form("txtApprovePassword")))
+            If result.Status = True Then
+                Response.Redirect("PurcahseRequest.aspx?Action=2&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url)
+            Else
+                msgResponse.Text = result.ResultText
+            End If
+        End If
+    End Sub
+
+    Protected Sub btnCancelDocment_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnCancelDocment.ServerClick
+        If checkConHQ = True Then
+            Dim resultText As String = ""
+            If LoadNewDocument(CInt(hdfDocumentShopID.Value), CInt(hdfDocumentID.Value), 0, 0, resultText) AndAlso CancelDocment(docData, resultText) Then
+                Response.Redirect("PurcahseRequest.aspx?Action=2&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url)
+            Else
+                msgResponse.Text = resultText
+            End If
+        End If
+    End Sub
+
     Protected Sub btnEditDocumentfromTemplate_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnEditDocumentfromTemplate.ServerClick
         Dim displayMsg As String = ""
         displayMsg = "window.open('DocumentTemplate_EditMultiMaterials.aspx?Action=6&requestFormID=PurcahseRequest&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & "&documenttypeid=" & PurcahseRequestID & pms_url & "','_blank','location=1,status=1,scrollbars=1,width=980,height=600')"
@@ -1974,7 +2024,7 @@ Partial Public Class Inventory_PurcahseRequest
             End If
         End If
         If LoadNewDocument(shopId, docId, 0, 0, resultText) Then
-            Call UnitName(docData, FocusControl.Price, CInt(hdfDocDetailID.Value), CInt(hdfMaterialID.Value), CInt(ddlUnit.SelectedValue), CInt(Request.QueryString("DocumentShopID")))
+            Call UnitName(docData, FocusControl.Unit, CInt(hdfDocDetailID.Value), CInt(hdfMaterialID.Value), CInt(ddlUnit.SelectedValue), CInt(Request.QueryString("DocumentShopID")))
         End If
 
     End Sub
