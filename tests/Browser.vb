@@ -14,6 +14,7 @@ Public Class Browser
     Public Sub New()
         client = New HttpClient(New HttpClientHandler With {.CookieContainer = cookies, .AllowAutoRedirect = True})
         client.Timeout = TimeSpan.FromMinutes(3)
+        client.DefaultRequestHeaders.UserAgent.ParseAdd("Mozilla/5.0 (X11; Linux x86_64) Gecko/20100101 Firefox/128.0")
     End Sub
 
     ''' <summary>A second window of the same browser: it shares the sign-in cookie.</summary>
@@ -115,6 +116,11 @@ Public Class Browser
     Public Function Options(name As String) As List(Of String)
         Dim m = Regex.Match(Html, "<select\b[^>]*name=""" & name & """[^>]*>(.*?)</select>", RegexOptions.Singleline)
         Return Regex.Matches(m.Groups(1).Value, "<option\b[^>]*>(.*?)</option>").Select(Function(o) WebUtility.HtmlDecode(o.Groups(1).Value)).ToList()
+    End Function
+
+    ''' <summary>The control the page puts the focus on.</summary>
+    Public Function Focused() As String
+        Return Regex.Match(Html, "WebForm_AutoFocus\('(\w+)'").Groups(1).Value
     End Function
 
     Public Function Query(name As String) As String
