@@ -1,23 +1,14 @@
-Imports POSMySQL.POSControl
-
 ''' <summary>
 ''' Window opened by PurcahseRequest.aspx (Search Document): lists the documents of one type,
 ''' newest first; choosing one reopens the request page with Action=2 on that document.
 ''' </summary>
 Public Class Inventory_SearchDocument
-    Inherits System.Web.UI.Page
+    Inherits Inventory_PickListPage
     Protected WithEvents lbResult As Label
-    Private objDB As New CDBUtil
-    Private objCnn As New MySql.Data.MySqlClient.MySqlConnection
     Private InvC As New System.Globalization.CultureInfo("en-US")
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If User.Identity.IsAuthenticated = False Then
-            Response.Redirect("../logout.aspx")
-        End If
         Dim langID As Integer = CInt(Val(Request.QueryString("LangID")))
-        Dim pms_url As String = "&LangID=" & Q("LangID") & "&StaffID=" & Q("StaffID") & "&StaffRoleID=" & Q("StaffRoleID") & "&InvenID=" & Q("InvenID")
-        objCnn = objDB.EstablishConnection()
         Dim tbDoc As DataTable = objDB.List("SELECT d.DocumentID, d.ShopID, d.DocumentNumber, d.DocumentDate, d.DocumentStatus, v.VendorName " &
             "FROM document d LEFT JOIN vendors v ON v.VendorID=d.VendorID WHERE d.DocumentTypeID=@p0 " &
             "ORDER BY d.DocumentDate DESC, d.DocumentID DESC", objCnn, CInt(Val(Request.QueryString("documenttypeid"))))
@@ -44,19 +35,5 @@ Public Class Inventory_SearchDocument
         End If
         strTBody.Append("</table>")
         lbResult.Text = strTBody.ToString()
-    End Sub
-
-    Function Q(ByVal name As String) As String
-        Return HttpUtility.UrlEncode(Request.QueryString(name))
-    End Function
-
-    Function ChooseLink(ByVal url As String, ByVal text As String) As String
-        Return "<a href=""" & HttpUtility.HtmlAttributeEncode(url) & """ onclick=""if (window.opener) { window.opener.location='" &
-            HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(url)) & "'; window.close(); return false; }"">" &
-            HttpUtility.HtmlEncode(text) & "</a>"
-    End Function
-
-    Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
-        objCnn.Close()
     End Sub
 End Class

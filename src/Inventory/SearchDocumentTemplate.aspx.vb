@@ -1,21 +1,12 @@
-Imports POSMySQL.POSControl
-
 ''' <summary>
 ''' Window opened by PurcahseRequest.aspx (Create Document from Template): lists the templates of one
 ''' document type; choosing one reopens the request page with Action=5 on that template.
 ''' </summary>
 Public Class Inventory_SearchDocumentTemplate
-    Inherits System.Web.UI.Page
+    Inherits Inventory_PickListPage
     Protected WithEvents lbResult As Label
-    Private objDB As New CDBUtil
-    Private objCnn As New MySql.Data.MySqlClient.MySqlConnection
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If User.Identity.IsAuthenticated = False Then
-            Response.Redirect("../logout.aspx")
-        End If
-        Dim pms_url As String = "&LangID=" & Q("LangID") & "&StaffID=" & Q("StaffID") & "&StaffRoleID=" & Q("StaffRoleID") & "&InvenID=" & Q("InvenID")
-        objCnn = objDB.EstablishConnection()
         Dim tbTemplate As DataTable = objDB.List("SELECT t.TemplateID, t.ShopID, t.TemplateName, COUNT(td.MaterialID) AS LineCount " &
             "FROM documenttemplate t LEFT JOIN documenttemplatedetail td ON td.TemplateID=t.TemplateID AND td.ShopID=t.ShopID " &
             "WHERE t.DocumentTypeID=@p0 GROUP BY t.TemplateID, t.ShopID, t.TemplateName ORDER BY t.TemplateName", objCnn,
@@ -36,19 +27,5 @@ Public Class Inventory_SearchDocumentTemplate
         End If
         strTBody.Append("</table>")
         lbResult.Text = strTBody.ToString()
-    End Sub
-
-    Function Q(ByVal name As String) As String
-        Return HttpUtility.UrlEncode(Request.QueryString(name))
-    End Function
-
-    Function ChooseLink(ByVal url As String, ByVal text As String) As String
-        Return "<a href=""" & HttpUtility.HtmlAttributeEncode(url) & """ onclick=""if (window.opener) { window.opener.location='" &
-            HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(url)) & "'; window.close(); return false; }"">" &
-            HttpUtility.HtmlEncode(text) & "</a>"
-    End Function
-
-    Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
-        objCnn.Close()
     End Sub
 End Class

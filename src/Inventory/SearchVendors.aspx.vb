@@ -1,22 +1,13 @@
-Imports POSMySQL.POSControl
-
 ''' <summary>
 ''' Window opened by PurcahseRequest.aspx (Search Vendor): lists the suppliers with group, term of
 ''' payment and credit days; choosing one reopens the request page with that vendor selected.
 ''' </summary>
 Public Class Inventory_SearchVendors
-    Inherits System.Web.UI.Page
+    Inherits Inventory_PickListPage
     Protected WithEvents lbResult As Label
-    Private objDB As New CDBUtil
-    Private objCnn As New MySql.Data.MySqlClient.MySqlConnection
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If User.Identity.IsAuthenticated = False Then
-            Response.Redirect("../logout.aspx")
-        End If
-        Dim pms_url As String = "&LangID=" & Q("LangID") & "&StaffID=" & Q("StaffID") & "&StaffRoleID=" & Q("StaffRoleID") & "&InvenID=" & Q("InvenID")
         Dim baseUrl As String = "PurcahseRequest.aspx?Action=" & Q("Action") & "&DocumentID=" & Q("DocumentID") & "&DocumentShopID=" & Q("DocumentShopID")
-        objCnn = objDB.EstablishConnection()
         Dim tbVendor As DataTable = objDB.List("SELECT v.VendorID, v.VendorGroupID, v.VendorName, v.VendorTermOfPayment, v.VendorCreditDay, g.VendorGroupName " &
             "FROM vendors v LEFT JOIN vendorgroup g ON g.VendorGroupID=v.VendorGroupID WHERE v.VendorTypeID=@p0 " &
             "ORDER BY g.VendorGroupName, v.VendorName", objCnn, 2)
@@ -39,19 +30,5 @@ Public Class Inventory_SearchVendors
         End If
         strTBody.Append("</table>")
         lbResult.Text = strTBody.ToString()
-    End Sub
-
-    Function Q(ByVal name As String) As String
-        Return HttpUtility.UrlEncode(Request.QueryString(name))
-    End Function
-
-    Function ChooseLink(ByVal url As String, ByVal text As String) As String
-        Return "<a href=""" & HttpUtility.HtmlAttributeEncode(url) & """ onclick=""if (window.opener) { window.opener.location='" &
-            HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(url)) & "'; window.close(); return false; }"">" &
-            HttpUtility.HtmlEncode(text) & "</a>"
-    End Function
-
-    Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
-        objCnn.Close()
     End Sub
 End Class

@@ -1,0 +1,39 @@
+Imports POSMySQL.POSControl
+
+''' <summary>
+''' What the pick-list windows of PurcahseRequest.aspx share: they need a signed-in staff and a
+''' connection, and a choice hands its values back to the opener with the sign-in values of pms_url.
+''' </summary>
+Public Class Inventory_PickListPage
+    Inherits System.Web.UI.Page
+    Protected objDB As New CDBUtil
+    Protected objCnn As New MySql.Data.MySqlClient.MySqlConnection
+
+    Protected Sub PickList_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
+        If User.Identity.IsAuthenticated = False Then
+            Response.Redirect("../logout.aspx")
+        End If
+        objCnn = objDB.EstablishConnection()
+    End Sub
+
+    Protected ReadOnly Property pms_url() As String
+        Get
+            Return "&LangID=" & Q("LangID") & "&StaffID=" & Q("StaffID") & "&StaffRoleID=" & Q("StaffRoleID") & "&InvenID=" & Q("InvenID")
+        End Get
+    End Property
+
+    Function Q(ByVal name As String) As String
+        Return HttpUtility.UrlEncode(Request.QueryString(name))
+    End Function
+
+    ''' <summary>A link to url that, in a window with an opener, sends the opener there and closes.</summary>
+    Function ChooseLink(ByVal url As String, ByVal text As String) As String
+        Return "<a href=""" & HttpUtility.HtmlAttributeEncode(url) & """ onclick=""if (window.opener) { window.opener.location='" &
+            HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(url)) & "'; window.close(); return false; }"">" &
+            HttpUtility.HtmlEncode(text) & "</a>"
+    End Function
+
+    Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
+        objCnn.Close()
+    End Sub
+End Class
