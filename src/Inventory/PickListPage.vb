@@ -8,6 +8,7 @@ Public Class Inventory_PickListPage
     Inherits System.Web.UI.Page
     Protected objDB As New CDBUtil
     Protected objCnn As New MySql.Data.MySqlClient.MySqlConnection
+    Protected WithEvents lbResult As Label
 
     Protected Sub PickList_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If User.Identity.IsAuthenticated = False Then
@@ -32,6 +33,12 @@ Public Class Inventory_PickListPage
             HttpUtility.HtmlAttributeEncode(HttpUtility.JavaScriptStringEncode(url)) & "'; window.close(); return false; }"">" &
             HttpUtility.HtmlEncode(text) & "</a>"
     End Function
+
+    ''' <summary>Shows the rows in a table under the header cells, or a "No Data" row when there are none.</summary>
+    Protected Sub ShowRows(ByVal rows As System.Text.StringBuilder, ByVal headerCells As String, ByVal columns As Integer)
+        If rows.Length = 0 Then rows.Append("<tr><td colspan=""" & columns & """ style=""text-align:center;"">No Data</td></tr>")
+        lbResult.Text = "<table border=""1"" cellpadding=""3"" cellspacing=""0"" width=""100%""><tr>" & headerCells & "</tr>" & rows.ToString() & "</table>"
+    End Sub
 
     Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
         objCnn.Close()

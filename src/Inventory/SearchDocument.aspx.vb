@@ -4,7 +4,6 @@
 ''' </summary>
 Public Class Inventory_SearchDocument
     Inherits Inventory_PickListPage
-    Protected WithEvents lbResult As Label
     Private InvC As New System.Globalization.CultureInfo("en-US")
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
@@ -15,8 +14,6 @@ Public Class Inventory_SearchDocument
         Dim statusList As List(Of ClsWebInventory.ListItem_Data) = ClsWebInventory.Documents.Status(langID)
 
         Dim strTBody As New System.Text.StringBuilder
-        strTBody.Append("<table border=""1"" cellpadding=""3"" cellspacing=""0"" width=""100%"">")
-        strTBody.Append("<tr><th>Document Number</th><th>Date</th><th>Vendor</th><th>Status</th></tr>")
         For Each row As DataRow In tbDoc.Rows
             Dim url As String = "PurcahseRequest.aspx?Action=2&DocumentID=" & row("DocumentID") & "&DocumentShopID=" & row("ShopID") & pms_url
             Dim statusName As String = ""
@@ -30,10 +27,6 @@ Public Class Inventory_SearchDocument
             strTBody.Append("<td>" & HttpUtility.HtmlEncode(statusName) & "</td>")
             strTBody.Append("</tr>")
         Next
-        If tbDoc.Rows.Count = 0 Then
-            strTBody.Append("<tr><td colspan=""4"" style=""text-align:center;"">No Data</td></tr>")
-        End If
-        strTBody.Append("</table>")
-        lbResult.Text = strTBody.ToString()
+        ShowRows(strTBody, "<th>Document Number</th><th>Date</th><th>Vendor</th><th>Status</th>", 4)
     End Sub
 End Class

@@ -4,7 +4,6 @@
 ''' </summary>
 Public Class Inventory_SearchDocumentTemplate
     Inherits Inventory_PickListPage
-    Protected WithEvents lbResult As Label
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim tbTemplate As DataTable = objDB.List("SELECT t.TemplateID, t.ShopID, t.TemplateName, COUNT(td.MaterialID) AS LineCount " &
@@ -13,8 +12,6 @@ Public Class Inventory_SearchDocumentTemplate
             CInt(Val(Request.QueryString("documenttypeid"))))
 
         Dim strTBody As New System.Text.StringBuilder
-        strTBody.Append("<table border=""1"" cellpadding=""3"" cellspacing=""0"" width=""100%"">")
-        strTBody.Append("<tr><th>Template</th><th>Lines</th></tr>")
         For Each row As DataRow In tbTemplate.Rows
             Dim url As String = "PurcahseRequest.aspx?Action=5&DocumentID=" & row("TemplateID") & "&DocumentShopID=" & row("ShopID") & pms_url
             strTBody.Append("<tr>")
@@ -22,10 +19,6 @@ Public Class Inventory_SearchDocumentTemplate
             strTBody.Append("<td style=""text-align:right;"">" & CInt(row("LineCount")) & "</td>")
             strTBody.Append("</tr>")
         Next
-        If tbTemplate.Rows.Count = 0 Then
-            strTBody.Append("<tr><td colspan=""2"" style=""text-align:center;"">No Data</td></tr>")
-        End If
-        strTBody.Append("</table>")
-        lbResult.Text = strTBody.ToString()
+        ShowRows(strTBody, "<th>Template</th><th>Lines</th>", 2)
     End Sub
 End Class

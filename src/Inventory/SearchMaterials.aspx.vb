@@ -6,7 +6,6 @@ Public Class Inventory_SearchMaterials
     Inherits Inventory_PickListPage
     Protected WithEvents txtSearch As TextBox
     Protected WithEvents btnSearch As Button
-    Protected WithEvents lbResult As Label
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim baseUrl As String = "PurcahseRequest.aspx?Action=" & Q("Action") & "&DocumentID=" & Q("DocumentID") & "&DocumentShopID=" & Q("DocumentShopID") & "&selMaterial=1&MaterialCode="
@@ -17,8 +16,6 @@ Public Class Inventory_SearchMaterials
             "%" & txtSearch.Text.Trim() & "%")
 
         Dim strTBody As New System.Text.StringBuilder
-        strTBody.Append("<table border=""1"" cellpadding=""3"" cellspacing=""0"" width=""100%"">")
-        strTBody.Append("<tr><th>Code</th><th>Name</th><th>Unit</th></tr>")
         For Each row As DataRow In tbMaterial.Rows
             Dim url As String = baseUrl & HttpUtility.UrlEncode(CStr(row("MaterialCode"))) & pms_url
             strTBody.Append("<tr>")
@@ -27,10 +24,6 @@ Public Class Inventory_SearchMaterials
             strTBody.Append("<td>" & HttpUtility.HtmlEncode(If(IsDBNull(row("UnitLargeName")), "", CStr(row("UnitLargeName")))) & "</td>")
             strTBody.Append("</tr>")
         Next
-        If tbMaterial.Rows.Count = 0 Then
-            strTBody.Append("<tr><td colspan=""3"" style=""text-align:center;"">No Data</td></tr>")
-        End If
-        strTBody.Append("</table>")
-        lbResult.Text = strTBody.ToString()
+        ShowRows(strTBody, "<th>Code</th><th>Name</th><th>Unit</th>", 3)
     End Sub
 End Class

@@ -4,7 +4,6 @@
 ''' </summary>
 Public Class Inventory_SearchVendors
     Inherits Inventory_PickListPage
-    Protected WithEvents lbResult As Label
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim baseUrl As String = "PurcahseRequest.aspx?Action=" & Q("Action") & "&DocumentID=" & Q("DocumentID") & "&DocumentShopID=" & Q("DocumentShopID")
@@ -13,8 +12,6 @@ Public Class Inventory_SearchVendors
             "ORDER BY g.VendorGroupName, v.VendorName", objCnn, 2)
 
         Dim strTBody As New System.Text.StringBuilder
-        strTBody.Append("<table border=""1"" cellpadding=""3"" cellspacing=""0"" width=""100%"">")
-        strTBody.Append("<tr><th>Vendor Group</th><th>Vendor</th><th>Term of Payment</th><th>Credit Days</th></tr>")
         For Each row As DataRow In tbVendor.Rows
             Dim url As String = baseUrl & "&vendorGroupID=" & row("VendorGroupID") & "&vendorID=" & row("VendorID") &
                 "&creditterm=" & row("VendorTermOfPayment") & "&creditday=" & row("VendorCreditDay") & pms_url
@@ -25,10 +22,6 @@ Public Class Inventory_SearchVendors
             strTBody.Append("<td style=""text-align:right;"">" & CInt(row("VendorCreditDay")) & "</td>")
             strTBody.Append("</tr>")
         Next
-        If tbVendor.Rows.Count = 0 Then
-            strTBody.Append("<tr><td colspan=""4"" style=""text-align:center;"">No Data</td></tr>")
-        End If
-        strTBody.Append("</table>")
-        lbResult.Text = strTBody.ToString()
+        ShowRows(strTBody, "<th>Vendor Group</th><th>Vendor</th><th>Term of Payment</th><th>Credit Days</th>", 4)
     End Sub
 End Class
