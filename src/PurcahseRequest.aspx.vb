@@ -608,7 +608,10 @@ Partial Public Class Inventory_PurcahseRequest
                         discountAmount = CDec(txtDiscount.Text)
                         materialVatType = CInt(ddlVAT.SelectedValue)
                         materialUnitID = CInt(ddlUnit.SelectedValue)
+                    Else
+                        isDiscountPercent = (ddlDiscount.SelectedValue = 2)
                     End If
+                    discountSelect = IIf(isDiscountPercent, 2, 1)
                     indexList = -1
                     hdfIndexList.Value = i
 
@@ -736,6 +739,7 @@ Partial Public Class Inventory_PurcahseRequest
                 End If
                 count = count + 1
             Next
+            If discountSelect > 0 Then ddlDiscount.SelectedValue = discountSelect
         End If
 
         If objDocData.DocumentStatus >= 1 Then

@@ -105,8 +105,8 @@ Public Class PageTests
     <Fact>
     Public Sub EditALineThroughItsCodeLinkOrCancelTheEdit()
         Dim b = AddLine(WorkingDocument("buyer"), "M001")
-        Dim edit = Regex.Match(b.Html, "href=""(PurcahseRequest\.aspx\?Action=3&(?:amp;)?ModeEdit=1[^""]*)""").Groups(1).Value.Replace("&amp;", "&")
-        b.Open("Inventory/" & edit)
+        Dim edit = EditLink(b, "M001")
+        b.Open(edit)
         Assert.Equal("M001", b.Field("txtCode"))
         Assert.Equal("1.00", b.Field("txtAmount"))
         Assert.DoesNotContain("Rice 5 kg", b.Text("tr1") & b.Text("tr2"))
@@ -116,11 +116,27 @@ Public Class PageTests
         Assert.Equal("2", b.Query("Action"))
         Assert.Equal("3.0000", Column(b, "SELECT Amount FROM docdetail WHERE DocumentID=@doc AND ShopID=@shop"))
 
-        b.Open("Inventory/" & edit).Submit("btnCancelMaterial")
+        b.Open(edit).Submit("btnCancelMaterial")
         Assert.Equal("2", b.Query("Action"))
         Assert.Null(b.Query("ModeEdit"))
         Assert.Contains("Rice 5 kg", b.Text("tr1"))
+
+        ' A percent line opened for edit keeps its type, first in the list and then last.
+        b = AddLine(AddLine(WorkingDocument("buyer"), "M001", "ddlDiscount", "2", "txtDiscount", "10"), "M003")
+        b.Open(EditLink(b, "M001"))
+        Assert.Equal({"2", "135.00"}, {b.Field("ddlDiscount"), b.Text("lbTotal")})
+        b.Submit("txtAmount", Values("txtAmount", "2"))
+        Assert.Equal({"2", "270.00"}, {b.Field("ddlDiscount"), b.Text("lbTotal")})
+        b.Submit("btnSaveMaterial")
+        Assert.Equal("0.0000" & vbTab & "10.0000", Column(b, "SELECT DiscountAmount, DiscountPercent FROM docdetail WHERE DocumentID=@doc AND ShopID=@shop AND MaterialID=1"))
+        AddLine(b, "M002", "txtAmount", "3", "ddlDiscount", "2", "txtDiscount", "20")
+        b.Open(EditLink(b, "M002"))
+        Assert.Equal({"2", "120.00"}, {b.Field("ddlDiscount"), b.Text("lbTotal")})
     End Sub
+
+    Private Shared Function EditLink(b As Browser, code As String) As String
+        Return "Inventory/" & Regex.Match(b.Html, "href=""(PurcahseRequest\.aspx\?Action=3&(?:amp;)?ModeEdit=1[^""]*)"">" & code & "<").Groups(1).Value.Replace("&amp;", "&")
+    End Function
 
     <Fact>
     Public Sub DeleteOneCheckedLineThenSeveral()
