@@ -91,6 +91,13 @@ Public Class WindowTests
             Assert.Equal("1", b.Query("Action"))
             Assert.Equal(CInt(before) + 1, CInt(Sql("SELECT COUNT(*) FROM document", "posinventoryhq")))
             Assert.Equal(local, Sql("SELECT COUNT(*) FROM document"))
+            b.Submit("ddlVendorGroup", Values("ddlVendorGroup", "1"))
+            b.Submit("ddlVendor", Values("ddlVendor", "1"))
+            b.Submit("btnSave", Values("txtInvoice", "HQ-1"))
+            Dim report = OpenWindow(b, "Report/CRReportPurchase.aspx", "DocumentID=" & DocumentID(b) & "&DocumentShopID=" & b.Query("DocumentShopID") & "&documenttypeid=63")
+            Assert.Contains("HQ-1", report.Html)
+            Dim search = OpenWindow(b, "SearchDocument.aspx", "RequestFormID=PurcahseRequest&documenttypeid=63&DocumentID=0&DocumentShopID=0")
+            Assert.Equal(Sql("SELECT DocumentNumber FROM document ORDER BY DocumentDate DESC, DocumentID DESC", "posinventoryhq").Split(vbLf), Regex.Matches(search.Html, ">(PR\d{4}-\d{4})</a>").Select(Function(m) m.Groups(1).Value))
 
             Sql("UPDATE ipconnection SET DatabaseName='nosuchdatabase' WHERE ShopID=1")
             b = Browser.SignIn("clerk", "clerk1")

@@ -1,21 +1,36 @@
 Imports POSMySQL.POSControl
 
 ''' <summary>
-''' What the pick-list windows of PurcahseRequest.aspx share: they need a signed-in staff and a
-''' connection, and a choice hands its values back to the opener with the sign-in values of pms_url.
+''' What the pick-list windows and the print page of PurcahseRequest.aspx share: they need a signed-in
+''' staff and a connection, and a choice hands its values back to the opener with the sign-in values of pms_url.
 ''' </summary>
 Public Class Inventory_PickListPage
     Inherits System.Web.UI.Page
     Protected objDB As New CDBUtil
     Protected objCnn As New MySql.Data.MySqlClient.MySqlConnection
+    Private objCnnHQ As MySql.Data.MySqlClient.MySqlConnection
     Protected WithEvents lbResult As Label
 
     Protected Sub PickList_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         If User.Identity.IsAuthenticated = False Then
-            Response.Redirect("../logout.aspx")
+            Response.Redirect("~/logout.aspx")
         End If
         objCnn = objDB.EstablishConnection()
     End Sub
+
+    ''' <summary>
+    ''' The database the request page keeps its documents in: in head-office mode (setting 99) the one named
+    ''' in ipconnection for the document's shop, or the page's inventory when there is no document; else the local one.
+    ''' </summary>
+    Protected Function DocumentConnection() As MySql.Data.MySqlClient.MySqlConnection
+        If ClsWebInventory.Shops.GetPropertyValue(objDB, objCnn).CreateConnectionDatabasePODocument <> 99 Then Return objCnn
+        Dim shopID As Integer = CInt(Val(Request.QueryString("DocumentShopID")))
+        If shopID <= 0 Then shopID = CInt(Val(Request.QueryString("InvenID")))
+        Dim resultText As String = ""
+        Dim objIPConnection As ClsWebInventory.IPConnection_Data = ClsWebInventory.Shops.GetIPConnection(objDB, objCnn, shopID, resultText).Item(0)
+        objCnnHQ = objDB.EstablishConnection(objIPConnection.IPConnection, objIPConnection.DatabaseName)
+        Return objCnnHQ
+    End Function
 
     Protected ReadOnly Property pms_url() As String
         Get
@@ -42,5 +57,6 @@ Public Class Inventory_PickListPage
 
     Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
         objCnn.Close()
+        If objCnnHQ IsNot Nothing Then objCnnHQ.Close()
     End Sub
 End Class

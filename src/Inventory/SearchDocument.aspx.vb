@@ -10,7 +10,7 @@ Public Class Inventory_SearchDocument
         Dim langID As Integer = CInt(Val(Request.QueryString("LangID")))
         Dim tbDoc As DataTable = objDB.List("SELECT d.DocumentID, d.ShopID, d.DocumentNumber, d.DocumentDate, d.DocumentStatus, v.VendorName " &
             "FROM document d LEFT JOIN vendors v ON v.VendorID=d.VendorID WHERE d.DocumentTypeID=@p0 " &
-            "ORDER BY d.DocumentDate DESC, d.DocumentID DESC", objCnn, CInt(Val(Request.QueryString("documenttypeid"))))
+            "ORDER BY d.DocumentDate DESC, d.DocumentID DESC", DocumentConnection(), CInt(Val(Request.QueryString("documenttypeid"))))
         Dim statusList As List(Of ClsWebInventory.ListItem_Data) = ClsWebInventory.Documents.Status(langID)
 
         Dim strTBody As New System.Text.StringBuilder

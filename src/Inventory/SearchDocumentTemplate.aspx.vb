@@ -8,7 +8,7 @@ Public Class Inventory_SearchDocumentTemplate
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim tbTemplate As DataTable = objDB.List("SELECT t.TemplateID, t.ShopID, t.TemplateName, COUNT(td.MaterialID) AS LineCount " &
             "FROM documenttemplate t LEFT JOIN documenttemplatedetail td ON td.TemplateID=t.TemplateID AND td.ShopID=t.ShopID " &
-            "WHERE t.DocumentTypeID=@p0 GROUP BY t.TemplateID, t.ShopID, t.TemplateName ORDER BY t.TemplateName", objCnn,
+            "WHERE t.DocumentTypeID=@p0 GROUP BY t.TemplateID, t.ShopID, t.TemplateName ORDER BY t.TemplateName", DocumentConnection(),
             CInt(Val(Request.QueryString("documenttypeid"))))
 
         Dim strTBody As New System.Text.StringBuilder

@@ -12,7 +12,7 @@ Public Class Inventory_SearchMaterials
         ' The posted text is loaded into txtSearch before Load, so the button only needs to post back.
         Dim tbMaterial As DataTable = objDB.List("SELECT m.MaterialCode, m.MaterialName, mu.UnitLargeName " &
             "FROM materials m LEFT JOIN materialunit mu ON mu.MaterialID=m.MaterialID AND mu.IsDefault=1 " &
-            "WHERE m.MaterialCode LIKE @p0 OR m.MaterialName LIKE @p0 ORDER BY m.MaterialCode", objCnn,
+            "WHERE m.MaterialCode LIKE @p0 OR m.MaterialName LIKE @p0 ORDER BY m.MaterialCode", DocumentConnection(),
             "%" & txtSearch.Text.Trim() & "%")
 
         Dim strTBody As New System.Text.StringBuilder

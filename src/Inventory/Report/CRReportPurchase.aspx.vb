@@ -5,24 +5,18 @@ Imports POSMySQL.POSControl
 ''' it loads the document with POSInventoryPOROModule.LoadDocumentDetail and shows it as printable HTML.
 ''' </summary>
 Public Class Inventory_Report_CRReportPurchase
-    Inherits System.Web.UI.Page
+    Inherits Inventory_PickListPage
     Protected WithEvents lbReport As Label
-    Private objDB As New CDBUtil
-    Private objCnn As New MySql.Data.MySqlClient.MySqlConnection
     Private xUtilsFunc As New UtilityFunction
     Private formatObject As New FormatClass
     Private InvC As New System.Globalization.CultureInfo("en-US")
 
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        If User.Identity.IsAuthenticated = False Then
-            Response.Redirect("../../logout.aspx")
-        End If
         Dim langID As Integer = CInt(Val(Request.QueryString("LangID")))
         Dim staffID As Integer = CInt(Val(Request.QueryString("StaffID")))
         Dim invID As Integer = CInt(Val(Request.QueryString("InvenID")))
-        objCnn = objDB.EstablishConnection()
         xUtilsFunc.FormatParam(formatObject, langID, objCnn)
-        Dim objInv As New POSInventoryPOROModule.POSInventoryPOROModule(objDB, objCnn, staffID, invID, langID)
+        Dim objInv As New POSInventoryPOROModule.POSInventoryPOROModule(objDB, DocumentConnection(), staffID, invID, langID)
         Dim docData As New POSInventoryPOROModule.Document_Data
         Dim resultText As String = ""
         If objInv.LoadDocumentDetail(CInt(Val(Request.QueryString("DocumentID"))), CInt(Val(Request.QueryString("DocumentShopID"))), False, 0, 0, docData, resultText) = False Then
@@ -112,8 +106,4 @@ Public Class Inventory_Report_CRReportPurchase
         Return "<tr><th colspan=""8"" style=""text-align:right;"">" & label & "</th><td id=""" & id & """ style=""text-align:right;"">" &
             value.ToString(formatObject.CurrencyFormat, InvC) & "</td></tr>"
     End Function
-
-    Protected Sub Page_Unload(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Unload
-        objCnn.Close()
-    End Sub
 End Class
