@@ -83,6 +83,9 @@ Partial Public Class Inventory_PurcahseRequest
             Else
                 Response.Redirect("../logout.aspx")
             End If
+            If objDB.List("SELECT StaffID FROM staffs WHERE StaffID=@p0 AND StaffRoleID=@p1 AND StaffCode=@p2", objCnn, staffID, staffRoleID, User.Identity.Name).Rows.Count = 0 Then
+                Response.Redirect("../logout.aspx")
+            End If
             pms_url = "&LangID=" & langID & "&StaffID=" & staffID & "&StaffRoleID=" & staffRoleID & "&InvenID=" & Request.QueryString("InvenID")
             InvId = CInt(Request.QueryString("InvenID"))
             Dim resultText As String = ""

@@ -31,6 +31,12 @@ Public Class PageTests
         b = Fresh("clerk")
         b.Open(Regex.Replace(b.Url, "LangID=\d+&", ""))
         Assert.Contains("logout.aspx", b.Url)
+        b = Fresh("clerk")
+        b.Open(b.Url.Replace("&StaffID=3&", "&StaffID=1&"))
+        Assert.Contains("logout.aspx", b.Url)
+        b = Fresh("clerk")
+        b.Open(b.Url.Replace("StaffRoleID=3", "StaffRoleID=1"))
+        Assert.Contains("logout.aspx", b.Url)
     End Sub
 
     <Fact>
