@@ -1899,7 +1899,7 @@ Partial Public Class Inventory_PurcahseRequest
     Protected Sub btnSearchMaterial_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnSearchMaterial.ServerClick
         If checkConHQ = True Then
             Dim displayMsg As String = ""
-            displayMsg = "window.open('SearchMaterials.aspx?Action=" & Request.QueryString("Action") & "&RequestFormID=PurcahseRequest&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url & "', '', 'width=800,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"
+            displayMsg = "window.open('SearchMaterials.aspx?Action=" & HttpUtility.JavaScriptStringEncode(Request.QueryString("Action")) & "&RequestFormID=PurcahseRequest&DocumentID=" & hdfDocumentID.Value & "&DocumentShopID=" & hdfDocumentShopID.Value & pms_url & "', '', 'width=800,height=600,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"
             Page.ClientScript.RegisterStartupScript(Me.GetType(), "KEY", displayMsg, True)
         End If
     End Sub

@@ -60,6 +60,8 @@ Public Class WindowTests
         Assert.Equal("M002", b.Field("txtCode"))
         Assert.Equal("Cooking Oil", b.Text("lbMaterialName"))
         Assert.Equal("100.00", b.Text("lbTotal"))
+        b.Open(b.Url.Replace("Action=2", "Action=o'clock")).Submit("btnSearchMaterial")
+        Assert.Contains("window.open('SearchMaterials.aspx?Action=o\u0027clock&RequestFormID=PurcahseRequest", b.Html)
     End Sub
 
     <Fact>
