@@ -1630,6 +1630,8 @@ Partial Public Class Inventory_PurcahseRequest
                     Try
                         DueDate = New DateTime(CInt(RdoDues_DdlYear.SelectedValue), CInt(RdoDues_DdlMonth.SelectedValue), CInt(RdoDues_DdlDay.SelectedValue), CInt(ddlHourFromTime.SelectedValue), CInt(ddlMinuteFromTime.SelectedValue), 0)
                     Catch ex As Exception
+                        Page.ClientScript.RegisterStartupScript(Me.GetType(), "AlertDueDate", "alert('! ตรวจสอบการเลือกวันที่ครบกำหนดใหม่อีกครั้ง');", True)
+                        RdoDues_DdlDay.Focus()
                         Exit Sub
                     End Try
                 Else
@@ -1691,6 +1693,8 @@ Partial Public Class Inventory_PurcahseRequest
                             DueDate = New DateTime(CInt(RdoDues_DdlYear.SelectedValue), CInt(RdoDues_DdlMonth.SelectedValue), CInt(RdoDues_DdlDay.SelectedValue), CInt(ddlHourFromTime.SelectedValue), CInt(ddlMinuteFromTime.SelectedValue), 0)
 
                         Catch ex As Exception
+                            Page.ClientScript.RegisterStartupScript(Me.GetType(), "AlertDueDate", "alert('! ตรวจสอบการเลือกวันที่ครบกำหนดใหม่อีกครั้ง');", True)
+                            RdoDues_DdlDay.Focus()
                             Exit Sub
                         End Try
                     Else
@@ -1819,7 +1823,7 @@ Partial Public Class Inventory_PurcahseRequest
                 End If
             End If
         Catch ex As Exception
-
+            msgResponse.Text = ex.Message
         End Try
     End Sub
     Protected Sub btnCancelMaterial_ServerClick(ByVal sender As Object, ByVal e As EventArgs) Handles btnCancelMaterial.ServerClick
