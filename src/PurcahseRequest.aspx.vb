@@ -366,7 +366,6 @@ Partial Public Class Inventory_PurcahseRequest
 
     Sub SetLanguage()
         Try
-            Dim index As Integer = 0
             Dim name, path As String
             name = "Language02.xml"
             path = Request.PhysicalApplicationPath
@@ -431,22 +430,12 @@ Partial Public Class Inventory_PurcahseRequest
 
 #Region "Lang"
     Sub ShowReport(ByVal objDocData As POSInventoryPOROModule.Document_Data, ByVal actionBy As FocusControl)
-        Dim pageIndex As String = ""
-        Dim keyword As String = ""
-        Dim lang As String = ""
-        pageIndex = ""
-        keyword = ""
-        lang = ""
-
         Dim indexList As Integer = 0
-        Dim productTypeNameList, categoryNameList, searchTextName, searchCode As String
+        Dim searchTextName, searchCode As String
         Dim docDetailId As Integer = 0
         Dim IsSearchMasterial As Boolean = False
         searchTextName = ""
         searchCode = ""
-        IsSearchMasterial = False
-        Dim oldDocumentStatus As Integer = 0
-        Dim productLevelID As String = ""
         Dim resultText As String = ""
         Dim materialUnitID As Integer = 0
         Dim amount, discountAmount As Decimal
@@ -1220,8 +1209,6 @@ Partial Public Class Inventory_PurcahseRequest
 
         Dim li As ListItem
         Dim data As List(Of MaterialUnitForDocDetail_Data) = New List(Of MaterialUnitForDocDetail_Data)
-        Dim resultText As String = ""
-        Dim displayMsg As String = ""
         ddlUnit.Items.Clear()
         Dim i As Integer
         Dim defaultUnit As Integer = 0
@@ -1606,7 +1593,6 @@ Partial Public Class Inventory_PurcahseRequest
             Dim resultText As String = ""
 
             Dim DocumentDate As New DateTime
-            Dim DuedateError1() As String = New String(2) {}
 
             Try
                 DocumentDate = New DateTime(CInt(RdoDocs_DdlYear.SelectedValue), CInt(RdoDocs_DdlMonth.SelectedValue), CInt(RdoDocs_DdlDay.SelectedValue))
@@ -1621,10 +1607,6 @@ Partial Public Class Inventory_PurcahseRequest
             Dim shopId As Integer = 0
             Dim docId As Integer = 0
             If Request.QueryString("Action") Is Nothing Or CDbl(Request.QueryString("Action")) = 1 Then
-                Dim invoiceNo As Integer = 0
-                If IsNumeric(txtDay.Text) Then
-                    invoiceNo = CInt(txtDay.Text)
-                End If
                 Dim DueDate As New DateTime
                 If CDbl(RdoDues_DdlDay.SelectedValue) > -1 And CDbl(RdoDues_DdlMonth.SelectedValue) > -1 And CDbl(RdoDues_DdlYear.SelectedValue) > -1 Then
                     Try
@@ -1637,7 +1619,6 @@ Partial Public Class Inventory_PurcahseRequest
                 Else
                     DueDate = Nothing
                 End If
-                Dim DuedateError() As String = New String(2) {}
                 Dim Accountdata As Integer = 0
                 If ddlAccountData.Items.Count > 0 Then
                     If CDbl(ddlAccountData.SelectedValue) = 0 Then
@@ -1700,7 +1681,6 @@ Partial Public Class Inventory_PurcahseRequest
                     Else
                         DueDate = Nothing
                     End If
-                    Dim DuedateError() As String = New String(2) {}
                     Dim Accountdata As Integer = 0
                     If ddlAccountData.Items.Count > 0 Then
                         If CDbl(ddlAccountData.SelectedValue) = 0 Then
