@@ -607,7 +607,7 @@ Partial Public Class Inventory_PurcahseRequest
                     indexList = -1
                     hdfIndexList.Value = i
 
-                    filterSQL = "materialcode='" + docData.DocDetailList(i).MaterialCode.ToString() + "'"
+                    filterSQL = "materialcode='" + docData.DocDetailList(i).MaterialCode + "'"
                     Dim rowSearch() = tbList.Select(filterSQL)
                     If rowSearch.GetUpperBound(0) >= 0 Then
                         lbMaterialSupplier.Text = rowSearch(0).Item("SupplierMaterialCode")
@@ -644,7 +644,7 @@ Partial Public Class Inventory_PurcahseRequest
                             strTBodyApprove.Append("<td style=""text-align:left;"">" & objDocData.DocDetailList(i).MaterialCode & "</td>")
                         End If
 
-                        filterSQL = "materialcode='" + docData.DocDetailList(i).MaterialCode.ToString() + "'"
+                        filterSQL = "materialcode='" + docData.DocDetailList(i).MaterialCode + "'"
                         Dim rowSearch() = tbList.Select(filterSQL)
                         If rowSearch.GetUpperBound(0) >= 0 Then
                             strTBodyApprove.Append("<td style=""text-align:left;"">" & rowSearch(0).Item("SupplierMaterialCode") & "</td>")
@@ -698,7 +698,7 @@ Partial Public Class Inventory_PurcahseRequest
                             strTBodyPrepare.Append("<td style=""text-align:center;""></td>")
                             strTBodyPrepare.Append("<td style=""text-align:left;"">" & objDocData.DocDetailList(i).MaterialCode & "</td>")
                         End If
-                        filterSQL = "materialcode='" + docData.DocDetailList(i).MaterialCode.ToString() + "'"
+                        filterSQL = "materialcode='" + docData.DocDetailList(i).MaterialCode + "'"
                         Dim rowSearch() = tbList.Select(filterSQL)
                         If rowSearch.GetUpperBound(0) >= 0 Then
                             strTBodyPrepare.Append("<td style=""text-align:left;"">" & rowSearch(0).Item("SupplierMaterialCode") & "</td>")
@@ -1238,7 +1238,7 @@ Partial Public Class Inventory_PurcahseRequest
             ddlUnit.Items(0).Value = -1
         End If
 
-        If CInt(defaultUnit) > 0 Then
+        If defaultUnit > 0 Then
             ddlUnit.SelectedValue = defaultUnit
             If actionby = FocusControl.Code Then txtPricePerUnit.Text = defaultPrice.ToString(formatObject.CurrencyFormat, InvC)
         End If
@@ -1945,11 +1945,11 @@ Partial Public Class Inventory_PurcahseRequest
                             response.ResultText = ""
                         Else
                             response.Status = False
-                            response.ResultText = msgResponse.ToString()
+                            response.ResultText = msgResponse
                         End If
                     Else
                         response.Status = False
-                        response.ResultText = msgResponse.ToString()
+                        response.ResultText = msgResponse
                     End If
                 End If
             Else
