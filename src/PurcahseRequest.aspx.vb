@@ -202,7 +202,6 @@ Partial Public Class Inventory_PurcahseRequest
                             ddlTermOfPayment.Enabled = False
                             txtDay.ReadOnly = True
                             txtInvoice.ReadOnly = True
-                            txtInvoice.ReadOnly = True
                             txtNote.ReadOnly = True
                             Call ShowReport(docData, FocusControl.Initail)
                         End If
@@ -251,7 +250,6 @@ Partial Public Class Inventory_PurcahseRequest
                         ddlVendor.Enabled = False
                         ddlTermOfPayment.Enabled = False
                         txtDay.ReadOnly = True
-                        txtInvoice.ReadOnly = True
                         txtInvoice.ReadOnly = True
                         txtNote.ReadOnly = True
                         Call ShowReport(docData, FocusControl.Initail)
@@ -1154,7 +1152,6 @@ Partial Public Class Inventory_PurcahseRequest
                 ddlVendor.Enabled = False
                 ddlTermOfPayment.Enabled = False
                 txtDay.ReadOnly = True
-                txtInvoice.ReadOnly = True
                 txtInvoice.ReadOnly = True
                 txtNote.ReadOnly = True
                 ddlAccountData.Enabled = False
