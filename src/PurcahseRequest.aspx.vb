@@ -1628,19 +1628,19 @@ Partial Public Class Inventory_PurcahseRequest
                 End If
                 If LoadNewDocument(CInt(hdfDocumentShopID.Value), CInt(hdfDocumentID.Value), 0, 0, resultText) Then
                     Dim note As String = ""
-                    Dim fnvoice As String = ""
-                    Dim cday As Integer = 0
+                    Dim invoiceNo As String = ""
+                    Dim creditDay As Integer = 0
                     If IsNumeric(txtDay.Text) Then
-                        cday = CInt(txtDay.Text)
+                        creditDay = CInt(txtDay.Text)
                     Else
-                        cday = 0
+                        creditDay = 0
                     End If
                     note = (txtNote.Text.Replace("'", "")).Replace("=", "")
-                    fnvoice = (txtInvoice.Text.Replace("'", "")).Replace("=", "")
+                    invoiceNo = (txtInvoice.Text.Replace("'", "")).Replace("=", "")
                     docId = docData.DocumentID
                     shopId = docData.DocumentShopID
 
-                    If SaveDocument(ddlInv.SelectedValue, DocumentDate, ddlVendor.SelectedValue, ddlVendorGroup.SelectedValue, Accountdata, note, fnvoice, ddlTermOfPayment.SelectedValue, cday, DueDate, resultText) = False Then
+                    If SaveDocument(ddlInv.SelectedValue, DocumentDate, ddlVendor.SelectedValue, ddlVendorGroup.SelectedValue, Accountdata, note, invoiceNo, ddlTermOfPayment.SelectedValue, creditDay, DueDate, resultText) = False Then
                         msgResponse.Text = resultText
                         Dim foundDocument As Boolean = False
                         Call CheckDocument(staffID, resultText, foundDocument, docData)
@@ -1661,9 +1661,9 @@ Partial Public Class Inventory_PurcahseRequest
                 End If
                 If LoadNewDocument(shopId, docId, 0, 0, resultText) Then
                     Dim DueDate As New DateTime
-                    Dim DueDay As Integer = 0
+                    Dim creditDay As Integer = 0
                     If IsNumeric(txtDay.Text) Then
-                        DueDay = CInt(txtDay.Text)
+                        creditDay = CInt(txtDay.Text)
                     End If
                     If CDbl(RdoDues_DdlDay.SelectedValue) > -1 And CDbl(RdoDues_DdlMonth.SelectedValue) > -1 And CDbl(RdoDues_DdlYear.SelectedValue) > -1 Then
                         Try
@@ -1689,7 +1689,7 @@ Partial Public Class Inventory_PurcahseRequest
                         Accountdata = ddlInv.SelectedValue
                     End If
 
-                    If SaveDocument(shopId, DocumentDate, ddlVendor.SelectedValue, ddlVendorGroup.SelectedValue, Accountdata, (txtNote.Text.Replace("'", "")).Replace("=", ""), (txtInvoice.Text.Replace("'", "")).Replace("=", ""), ddlTermOfPayment.SelectedValue, DueDay, DueDate, resultText) = False Then
+                    If SaveDocument(shopId, DocumentDate, ddlVendor.SelectedValue, ddlVendorGroup.SelectedValue, Accountdata, (txtNote.Text.Replace("'", "")).Replace("=", ""), (txtInvoice.Text.Replace("'", "")).Replace("=", ""), ddlTermOfPayment.SelectedValue, creditDay, DueDate, resultText) = False Then
                         msgResponse.Text = resultText
                         Dim foundDocument As Boolean = False
                         Call CheckDocument(staffID, resultText, foundDocument, docData)
