@@ -7,7 +7,7 @@ Public Class ResultsData
             Return _Status
         End Get
         Set(value As Boolean)
-            _Status = Value
+            _Status = value
         End Set
     End Property
     Private _Status As Boolean
@@ -17,7 +17,7 @@ Public Class ResultsData
             Return _ResultText
         End Get
         Set(value As String)
-            _ResultText = Value
+            _ResultText = value
         End Set
     End Property
     Private _ResultText As String
